@@ -1,0 +1,5 @@
+Public Interface IclsCertificados
+
+    Function ListarCertificadosPessoais() As String
+
+End Interface
