@@ -627,7 +627,7 @@ Public Class clsPDF
             'VALIDA_LICENCA_FIM
             '************************************************************************
 
-            If LicencaDesc = "12" Then
+            If LicencaDesc = "37" Then
                 Assinar = ModuloGeral.RetornaStrXML(37)
                 Exit Function
 
