@@ -16,7 +16,7 @@ Namespace SBUtils
     End Module
 
     Public Structure TMessageDigest160
-        Public A, B, C, D, E As Integer
+        Public Data As Byte()
     End Structure
 End Namespace
 
