@@ -42,6 +42,7 @@ namespace AssinarXML
 			Store.Open(OpenFlags.OpenExistingOnly);
 			X509Certificate2Collection CertCol = Store.Certificates;
 			X509Certificate2Collection CertFil = (X509Certificate2Collection)CertCol.Find(X509FindType.FindByThumbprint, ID, false);
+			Store.Close();
 			if (CertFil.Count == 0)
 			{
 				// Não achou o certificado
