@@ -82,9 +82,12 @@ Public Class clsCertificados
             Dim oStore As New X509Store(StoreName.My, StoreLocation.CurrentUser)
             oStore.Open(OpenFlags.ReadOnly)
             If oStore.Certificates.Count <= 0 Then
+                oStore.Close()
                 Return ModuloGeral.RetornaStrXML(43)
             Else
                 For Each oCert As X509Certificate2 In oStore.Certificates()
+                    sTipoPadrao = "Não ICP-Brasil"
+                    sAutoridadeCertificadora = "N"
                     Try
 
 
@@ -147,8 +150,8 @@ Public Class clsCertificados
                         End If
                     Next
                     sRetXML = sRetXML & "<Certificado><IDCertificado>" & oCert.Thumbprint & "</IDCertificado>" & _
-                                        "<Nome>" & oCert.Subject & "</Nome>" & _
-                                        "<Emissor>" & oCert.Issuer & "</Emissor>" & _
+                                        "<Nome>" & System.Security.SecurityElement.Escape(oCert.Subject) & "</Nome>" & _
+                                        "<Emissor>" & System.Security.SecurityElement.Escape(oCert.Issuer) & "</Emissor>" & _
                                         "<NumSerie>" & oCert.SerialNumber & "</NumSerie>" & _
                                         "<Valido>" & sValido & "</Valido>" & _
                                         "<ChavePrivadaDisponivel>" & sChavePrivada & "</ChavePrivadaDisponivel>" & _
@@ -160,6 +163,7 @@ Public Class clsCertificados
                                         "<dtFinalValidadeUTC>" & ModuloGeral.RetornaDATAFormatada(New DateTime(oCert.NotAfter.Ticks).ToUniversalTime()) & "</dtFinalValidadeUTC>" & _
                                         "</Certificado>"
                 Next
+                oStore.Close()
             End If
             sStringCertificados = sRetXML
             sRet = "<?xml version=""1.0""?><DeskSignerSDKPDF><CodErro>0</CodErro><CertificadosPessoais>" & sStringCertificados & "</CertificadosPessoais></DeskSignerSDKPDF>"

@@ -857,6 +857,8 @@ Public Class clsPDF
 
                                         If clienteCertChain.Build(certsign) = False Then
                                             x5storecert.Close()
+                                            f.Close()
+                                            doc.Close(False)
                                             If clienteCertChain.ChainStatus.Length > 0 Then
                                                 Dim iStatus As Integer = 0
                                                 For iStatus = 0 To clienteCertChain.ChainStatus.Length - 1
@@ -868,6 +870,9 @@ Public Class clsPDF
                                         End If
                                     Catch ex As Exception
                                         EscreveLOG(42, "Erro ao Validar certificado.", ex)
+                                        x5storecert.Close()
+                                        f.Close()
+                                        doc.Close(False)
                                         Assinar = ModuloGeral.RetornaStrXML(42)
                                         Exit Function
 
@@ -876,6 +881,8 @@ Public Class clsPDF
                                 x5storecert.Close()
                             Catch ex As Exception
                                 EscreveLOG(42, "Erro ao validar certificado.", ex)
+                                f.Close()
+                                doc.Close(False)
                                 Assinar = ModuloGeral.RetornaStrXML(42)
                                 Exit Function
                             End Try
@@ -963,6 +970,8 @@ Public Class clsPDF
                                 If ErrCode <> 0 Then
                                     Select Case ErrCode
                                         Case 7955
+                                            f.Close()
+                                            doc.Close(False)
                                             Assinar = ModuloGeral.RetornaStrXML(25)
                                             Exit Function
                                         Case Else
@@ -1206,6 +1215,7 @@ Public Class clsPDF
                     store.Add(certificado, True)
                     handler.CertStorage = store
                     handler.SignatureType = TSBPDFPublicKeySignatureType.pstX509RSASHA1    ' Select certificate based signature
+                    handler.HashAlgorithm = 28932                                               ' Sign with SHA-256
                     handler.CustomName = "Adobe.PPKMS"                                          ' Use PPKMS private key provider
 
                     handler.Detached = bDetached
@@ -1224,7 +1234,7 @@ Public Class clsPDF
 
 
                         TSPClient.URL = TimeStampURL   ' Set URL of a TSP server
-                        TSPClient.HashAlgorithm = 28929           ' Use SHA-1 hashing algorithm when constructing requests
+                        TSPClient.HashAlgorithm = 28932           ' Use SHA-256 hashing algorithm when constructing requests
                         ' For an https URL, the server certificate is judged in
                         ' HTTPClient_OnCertificateValidate.
                         HTTPClient.SSLEnabled = True

@@ -173,6 +173,7 @@ Namespace SBPDFSecurity
     Public Class TElPDFPublicKeySecurityHandler
         Public Property CertStorage As SBCustomCertStorage.TElCustomCertStorage
         Public Property SignatureType As TSBPDFPublicKeySignatureType
+        Public Property HashAlgorithm As Integer
         Public Property CustomName As String
         Public Property Detached As Boolean
         Public Property IgnoreTimestampFailure As Boolean
