@@ -41,7 +41,7 @@ namespace AssinarXML
 			X509Store Store = new X509Store("MY", StoreLocation.CurrentUser);
 			Store.Open(OpenFlags.OpenExistingOnly);
 			X509Certificate2Collection CertCol = Store.Certificates;
-			X509Certificate2Collection CertFil = (X509Certificate2Collection)CertCol.Find(X509FindType.FindByThumbprint, ID, false);
+			X509Certificate2Collection CertFil = CertCol.Find(X509FindType.FindByThumbprint, ID, false);
 			Store.Close();
 			if (CertFil.Count == 0)
 			{
@@ -51,8 +51,7 @@ namespace AssinarXML
 			}
 
 			// Pegar o certificado que estará na posição cert[0]
-			X509Certificate2 Cert = new X509Certificate2();
-			Cert = CertFil[0];
+			X509Certificate2 Cert = CertFil[0];
 
 			// Criar um objeto XMLDocument na memória
 			XmlDocument doc = new XmlDocument();
