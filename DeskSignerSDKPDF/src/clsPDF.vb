@@ -264,7 +264,7 @@ Public Class clsPDF
                 Else
                     ' Only the exact text "SIM" gives True; any other value, including "S" as used
                     ' by the other flags, gives False.
-                    bDetached = IIf(LerTAGparam(xmldocParam, "//DeskSignerSDKPDF/Detached") = "SIM", True, False)
+                    bDetached = (LerTAGparam(xmldocParam, "//DeskSignerSDKPDF/Detached") = "SIM")
                 End If
 
 
@@ -337,26 +337,26 @@ Public Class clsPDF
 
             'verifica se o caminho do arquivo de saída é um caminho válido
             Dim FPath As String
-            Dim FIPos, FPPos As Integer
+            Dim PosBarra, PosPonto As Integer
             FPath = CaminhoSaida
             ' The output path must contain a backslash and a dot. The last dot must fall at least
             ' two characters after the last backslash, and the folder before the last backslash
             ' must already exist. "C:\out\a.pdf" passes (backslash at 6, dot at 8); "C:\out\.pdf"
             ' and "C:\a.b\c" fail with 3.
-            FIPos = FPath.LastIndexOf("\")
-            FPPos = FPath.LastIndexOf(".")
+            PosBarra = FPath.LastIndexOf("\")
+            PosPonto = FPath.LastIndexOf(".")
 
-            If FPPos = -1 Then
+            If PosPonto = -1 Then
                 Assinar = ModuloGeral.RetornaStrXML(3)
                 Exit Function
-            ElseIf FPPos < (FIPos + 2) Then
+            ElseIf PosPonto < (PosBarra + 2) Then
                 Assinar = ModuloGeral.RetornaStrXML(3)
                 Exit Function
-            ElseIf FIPos = -1 Then
+            ElseIf PosBarra = -1 Then
                 Assinar = ModuloGeral.RetornaStrXML(3)
                 Exit Function
             Else
-                FPath = FPath.Remove(FIPos)
+                FPath = FPath.Remove(PosBarra)
                 If Not Directory.Exists(FPath) Then
                     Assinar = ModuloGeral.RetornaStrXML(3)
                     Exit Function
@@ -399,17 +399,17 @@ Public Class clsPDF
             End If
 
             'Verifica se não foi passado mais de uma das 3 booleanas (primeira,ultima,todas)
-            Dim btemp As Integer = 0
+            Dim QtdBooleanasPagina As Integer = 0
             ' At most one of the first, last and all-pages flags may be "S". With one set, Pagina
             ' must stay 0; with none set and a visible signature, Pagina must be non-zero.
-            If PrimeiraPagina = "S" Then btemp += 1
-            If UltimaPagina = "S" Then btemp += 1
-            If TodasPagina = "S" Then btemp += 1
+            If PrimeiraPagina = "S" Then QtdBooleanasPagina += 1
+            If UltimaPagina = "S" Then QtdBooleanasPagina += 1
+            If TodasPagina = "S" Then QtdBooleanasPagina += 1
 
-            If btemp > 1 Then
+            If QtdBooleanasPagina > 1 Then
                 Assinar = ModuloGeral.RetornaStrXML(6)
                 Exit Function
-            ElseIf btemp = 1 Then
+            ElseIf QtdBooleanasPagina = 1 Then
                 If Not CInt(Pagina) = 0 Then
                     Assinar = ModuloGeral.RetornaStrXML(6)
                     Exit Function
@@ -688,7 +688,7 @@ Public Class clsPDF
             Dim handler As TElPDFPublicKeySecurityHandler = Nothing
             Dim store As TElMemoryCertStorage = Nothing
             Dim certificado As TElX509Certificate = Nothing
-            Dim signText As String = ""
+            Dim CaminhoTemp As String = ""
             Dim f As FileStream = Nothing
             Dim AIndex As Integer = 0
             Dim sign As TElPDFSignature = Nothing
@@ -727,10 +727,10 @@ Public Class clsPDF
             ' empty. Only this copy is opened read-write.
             Try
                 'cria um arquivo temporario
-                signText = Path.GetTempFileName()
+                CaminhoTemp = Path.GetTempFileName()
                 'copia o arquivo original para o local do temporario
-                File.Copy(Caminho, signText, True)
-                f = New FileStream(signText, FileMode.Open, FileAccess.ReadWrite)
+                File.Copy(Caminho, CaminhoTemp, True)
+                f = New FileStream(CaminhoTemp, FileMode.Open, FileAccess.ReadWrite)
 
                 Try
                     'cria o acesso ao arquivo PDF original
@@ -824,8 +824,6 @@ Public Class clsPDF
                         ' No match leaves bCertValido False, which returns 29 below.
                         If UCase(thumbprintStrcert) = UCase(IdCert) Then
                             'achei o certificado
-                            Dim responsecert As String = ""
-                            Dim data As Date = Now
                             certificado = CertStorage.Certificates(j)
                             'VALIDA O CHAIN
                             Try
@@ -1069,13 +1067,13 @@ Public Class clsPDF
 
                     If Bvisivel_b_imagem = "S" Then            'renderizar a imagem na assinatura
                         'carrega a imagem
-                        Dim finfoBackupStr3 As System.IO.FileStream
-                        Dim fbackstr3 As Byte() = Nothing
+                        Dim fImagem As System.IO.FileStream
+                        Dim DadosImagem As Byte() = Nothing
                         Try
-                            finfoBackupStr3 = New FileStream(ImagemPath, FileMode.Open, FileAccess.Read)
-                            ReDim fbackstr3(finfoBackupStr3.Length - 1)
-                            finfoBackupStr3.Read(fbackstr3, 0, fbackstr3.Length)
-                            finfoBackupStr3.Close()
+                            fImagem = New FileStream(ImagemPath, FileMode.Open, FileAccess.Read)
+                            ReDim DadosImagem(fImagem.Length - 1)
+                            fImagem.Read(DadosImagem, 0, DadosImagem.Length)
+                            fImagem.Close()
                         Catch ex As Exception
                             EscreveLOG(30, "Erro ao ler imagem.", Nothing)
                             f.Close()
@@ -1091,7 +1089,7 @@ Public Class clsPDF
                         End Try
                         ' The whole image file is passed as the JPEG data; Background.Height and
                         ' Width take the declared size unscaled.
-                        sign.WidgetProps.Background.Data = fbackstr3             ' Set signature background image data  
+                        sign.WidgetProps.Background.Data = DadosImagem             ' Set signature background image data  
                         sign.WidgetProps.Background.ImageType = TSBPDFImageType.pitJPEG    ' Type of image is JPEG
                         sign.WidgetProps.Background.Height = CInt(ImagemAltura)
                         sign.WidgetProps.Background.Width = CInt(ImagemLargura)
@@ -1111,12 +1109,10 @@ Public Class clsPDF
                             sign.WidgetProps.AutoText = False
                             sign.WidgetProps.ShowTimestamp = True   ' Include Timestamp?
 
-                            sign.WidgetProps.AutoFontSize = False
                             sign.WidgetProps.AlgorithmCaption = ""
                             ' In the non-compressed form only the signer's common name is shown,
                             ' and the captions are blanked.
                             sign.WidgetProps.SignerInfo = certificado.SubjectName.CommonName
-                            sign.WidgetProps.AlgorithmCaption = ""
                             sign.WidgetProps.SignerCaption = ""
 
                         End If
@@ -1286,7 +1282,7 @@ Public Class clsPDF
                 Try
                     ' Nothing is written to CaminhoSaida before this point, so earlier failures
                     ' leave no file there.
-                    File.Copy(signText, CaminhoSaida, True)
+                    File.Copy(CaminhoTemp, CaminhoSaida, True)
                 Catch ex As Exception
                     EscreveLOG(35, "Erro ao copiar arquivo assinado para o destino.", Nothing)
                     Assinar = ModuloGeral.RetornaStrXML(35)
@@ -1313,7 +1309,7 @@ Public Class clsPDF
                 Try
                     ' A failure to delete the temp file is ignored, since the result is already at
                     ' CaminhoSaida.
-                    File.Delete(signText)
+                    File.Delete(CaminhoTemp)
                 Catch
                 End Try
 
