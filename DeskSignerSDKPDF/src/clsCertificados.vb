@@ -29,9 +29,7 @@ Public Class clsCertificados
 
 #Region "Métodos Públicos"
     Public Function ListarCertificadosPessoais() As String Implements IclsCertificados.ListarCertificadosPessoais
-        Dim sRet As String
         Dim sRetXML As String
-        Dim sStringCertificados As String
         Dim sRetLicenca As String
         Dim oEncrypt As Encryption64
         Dim sValidade As String
@@ -165,9 +163,7 @@ Public Class clsCertificados
                 Next
                 oStore.Close()
             End If
-            sStringCertificados = sRetXML
-            sRet = "<?xml version=""1.0""?><DeskSignerSDKPDF><CodErro>0</CodErro><CertificadosPessoais>" & sStringCertificados & "</CertificadosPessoais></DeskSignerSDKPDF>"
-            Return sRet
+            Return "<?xml version=""1.0""?><DeskSignerSDKPDF><CodErro>0</CodErro><CertificadosPessoais>" & sRetXML & "</CertificadosPessoais></DeskSignerSDKPDF>"
         Catch ex As Exception
             Call ModuloGeral.EscreveLOG(44, "Erro ao listar certificado digitais", ex)
             Return ModuloGeral.RetornaStrXML(44)
